@@ -306,8 +306,6 @@ Module Comandi_UART
         ' 4224 bytes fits a 4096-byte data block plus a 128-byte header.
         myPort.WriteBufferSize = 1024 * 4 + 128
         myPort.ReadBufferSize = 1024 * 8 + 256
-        ' Incoming zero bytes are dropped by the port.
-        myPort.DiscardNull = True
         myPort.DataBits = 8
         myPort.Parity = System.IO.Ports.Parity.Even
         myPort.StopBits = System.IO.Ports.StopBits.One

@@ -171,7 +171,6 @@ Partial Class TOOL
         'SerialPort1
         '
         Me.SerialPort1.BaudRate = 1843200
-        Me.SerialPort1.DiscardNull = True
         Me.SerialPort1.PortName = "COM3"
         Me.SerialPort1.WriteBufferSize = 4096
         '
