@@ -151,14 +151,15 @@ Public Class TOOL
 
             Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((Me.Label1.Text))
             left_file = buffer_file.Length
-            '-1 perche comincia da zero FIRMWARE_ADRESS_START-1+1
-            num_blocchi = (left_file / 4096) - 1
+            ' The write loop below walks left_file \ 4096 + 1 pages, at most 256; num_blocchi is the
+            ' index of the last.
+            num_blocchi = Math.Min(left_file \ 4096, 255)
             ' -------------------------------------------------------
             ' num_sector = 36 sector64
             ' -------------------------------------------------------
             num_sector = 36
-            ' num_blocchi comes from a floating division rounded to Integer. A 1,000,000-byte file
-            ' gives 1,000,000 / 4096 − 1 = 243.14 → 243, so the maximum is 36 + 243 = 279.
+            ' A 1,000,000-byte file gives 1,000,000 \ 4096 = 244, so the maximum is 36 + 244 = 280,
+            ' reached by the last of its 245 pages.
             ToolStripProgressBar1.Maximum = num_sector + num_blocchi
             open_uart232((lblporta.Text))
             mouse_clessidra(True)
