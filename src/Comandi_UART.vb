@@ -286,10 +286,10 @@ Module Comandi_UART
             Exit Function
         End If
 
-        ' The first two received bytes are skipped; the caller's buffer must hold dimensione + 2
+        ' The first two received bytes are skipped; the caller's buffer must hold dimensione
         ' bytes, and dimensione must be at most 4096 so the copy stays inside the 4100-byte
         ' buffer_in.
-        System.Array.Copy(buffer_in, 2, buffer, 0, dimensione + 2)
+        System.Array.Copy(buffer_in, 2, buffer, 0, dimensione)
     End Function
 
 
@@ -371,11 +371,12 @@ Module Comandi_UART
                 Loop Until byte_in_buffer > 0 And dimesione = -1 Or byte_in_buffer >= dimesione And dimesione > 0
 
                 If byte_in_buffer > 0 Then
-                    ' Read throws if bytes1 is shorter than the bytes waiting, which ends up in
-                    ' the Catch below as an error.
-                    TOOL.SerialPort1.Read(bytes1, 0, byte_in_buffer)
+                    ' Each read goes after the bytes already received, so a reply that comes in
+                    ' pieces stays whole. Read throws if bytes1 is shorter than the bytes received,
+                    ' which ends up in the Catch below as an error.
+                    TOOL.SerialPort1.Read(bytes1, receive_uart232.numbytereceived, byte_in_buffer)
                 End If
-                receive_uart232.numbytereceived = byte_in_buffer
+                receive_uart232.numbytereceived += byte_in_buffer
 
                 OKpos = InStr(System.Text.ASCIIEncoding.ASCII.GetString(bytes1), "OK")
                 byteBufferString = System.Text.ASCIIEncoding.ASCII.GetString(bytes1)
@@ -393,10 +394,13 @@ Module Comandi_UART
                 ' The count excludes the two marker bytes of the reply.
                 receive_uart232.numbytereceived -= 2
 
-            Else
+            ElseIf OKpos > 0 Then
                 receive_uart232.errore = False
                 receive_uart232.message = "OK"
                 receive_uart232.numbytereceived -= 2
+            Else
+                ' No marker came before the timeout.
+                receive_uart232.message = "Timeout"
             End If
 
         Catch ex As Exception
@@ -428,10 +432,12 @@ Module Comandi_UART
                     k = IIf(size - u > 64, 64, size - u)
                     TOOL.SerialPort1.Write(bytes1, u, k)
                     BytesToRead = 0
-                    Do While BytesToRead = 0
+                    start_time = Now()
+                    Do While BytesToRead = 0 And Now().Subtract(start_time).TotalMilliseconds < TIMEOUT_232
                         BytesToRead += TOOL.SerialPort1.BytesToRead()
                     Loop
-                    ' The bytes read back here are discarded; only the pacing matters.
+                    ' The bytes read back here are discarded; only the pacing matters. If none
+                    ' came, Read throws TimeoutException after ReadTimeout, an error below.
                     TOOL.SerialPort1.Read(buf, 0, k)
                 Next
                 send_uart232.errore = False

@@ -109,8 +109,9 @@ Public Class TOOL
                 End If
             Next
         Catch ex As Exception
-            ' Any exception ends the scan of the remaining ports. If no device had been found yet,
-            ' a second failure message follows.
+            ' Any exception ends the scan of the remaining ports, and closes the port it was
+            ' probing. If no device had been found yet, a second failure message follows.
+            close_uart232()
             MsgBox("Communication Failure")
         End Try
 
@@ -151,9 +152,9 @@ Public Class TOOL
 
             Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((Me.Label1.Text))
             left_file = buffer_file.Length
-            ' The write loop below walks left_file \ 4096 + 1 pages, at most 256; num_blocchi is the
-            ' index of the last.
-            num_blocchi = Math.Min(left_file \ 4096, 255)
+            ' The write loop below walks left_file \ 4096 + 1 pages, at most the 576 of
+            ' FIRMWARE_SIZE; num_blocchi is the index of the last.
+            num_blocchi = Math.Min(left_file \ 4096, FIRMWARE_SIZE \ FLASH_STEP_SETTORE4K - 1)
             ' -------------------------------------------------------
             ' num_sector = 36 sector64
             ' -------------------------------------------------------
@@ -174,7 +175,7 @@ Public Class TOOL
                 ' sets disconnettiServizio, which each step checks before jumping to Set_Upgrade.
                 Application.DoEvents()
                 ToolStripProgressBar1.Value = i
-                ' Elapsed time is measured from start_time, which only Ricevi_Click sets.
+                ' Elapsed time is measured from start_time, which open_uart232 sets.
                 ToolStripStatusLabel4.Text = Format(Date.Now.Subtract(start_time).ToString, "Long Time")
                 Dim num_percento As Integer = (i * 100) / num_sector
                 ToolStripStatusLabel2.Text = Trim(i) & "/" & Trim(num_percento) & "%"
@@ -211,15 +212,16 @@ Public Class TOOL
                     System.Array.Copy(buffer_file, i, buffer, 0, 4096)
                 End If
                 ' num_volte is a class field shared by every write loop. It is reset here so each
-                ' page gets up to 5 attempts. The "E" figure on the status label is built before
-                ' this reset, so it shows the failed attempts of the previous page.
+                ' page gets up to 5 attempts, the last of which reports its error. The "E" figure
+                ' on the status label is built before this reset, so it shows the failed attempts
+                ' of the previous page.
                 num_volte = 5
                 Do While (num_volte)
 
                     ret_eth = FLASH_Write(addres, buffer, 4096)
-                    If ret_eth.errore And num_volte > 0 Then
+                    If ret_eth.errore And num_volte > 1 Then
                         num_volte -= 1
-                    ElseIf ret_eth.errore And num_volte = 0 Then
+                    ElseIf ret_eth.errore And num_volte = 1 Then
                         StatusComando.BackColor = Color.Red
                         MsgBox(ret_eth.message)
                         GoTo Set_Upgrade
@@ -232,9 +234,9 @@ Public Class TOOL
 
                 Loop
                 conta_pagine = conta_pagine + 1
-                ' Writing stops after 256 pages (256 × 4096 = 1,048,576 bytes), and file bytes
-                ' past that offset are not sent.
-                If conta_pagine = 256 Then
+                ' Writing stops at the end of the erased area, after 576 pages (FIRMWARE_SIZE),
+                ' and file bytes past that offset are not sent.
+                If conta_pagine = FIRMWARE_SIZE \ FLASH_STEP_SETTORE4K Then
                     Exit For
                 End If
 
@@ -261,6 +263,11 @@ Public Class TOOL
                 buffer(1) = &HC3
                 buffer(0) = &HB4
                 ret_eth = FLASH_Write(CONFIGURAZIONE_ADRESS_START + RFVBAT_REG_ADRESS_START, buffer, 4096)
+                If ret_eth.errore Then
+                    StatusComando.BackColor = Color.Red
+                    MsgBox(ret_eth.message)
+                    GoTo Set_Upgrade
+                End If
                 StatusComando.Text = "Reboot"
                 StatusComando.BackColor = Color.Green
 
@@ -321,6 +328,7 @@ Set_Upgrade:
             ' Only images up to 480 × 272 pixels are written. Larger ones lead to the "File does
             ' not exist!!" message.
             If exist And (myImage.Width <= 480) And (myImage.Height <= 272) Then
+                myImage.Dispose()
                 Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((file))
                 ' The payload is the JPEG preceded by its length as 4 bytes, least significant
                 ' first. For example, 10,000 bytes (0x2710) gives 10 27 00 00 followed by the
@@ -397,9 +405,9 @@ Set_Upgrade:
                     Do While (num_volte)
 
                         ret_eth = FLASH_Write(address, buffer, 4096)
-                        If ret_eth.errore And num_volte > 0 Then
+                        If ret_eth.errore And num_volte > 1 Then
                             num_volte -= 1
-                        ElseIf ret_eth.errore And num_volte = 0 Then
+                        ElseIf ret_eth.errore And num_volte = 1 Then
                             StatusComando.BackColor = Color.Red
 
                             MsgBox(ret_eth.message)
@@ -438,6 +446,7 @@ Set_Upgrade:
                 stop_time = Date.Now
                 elapsed_time = stop_time.Subtract(start_time)
             Else
+                myImage.Dispose()
                 MsgBox("File does not exist!!")
             End If
         End If
@@ -536,7 +545,7 @@ Set_Upgrade:
             buffer(i) = i Mod 256
         Next
         open_uart232((lblporta.Text))
-        ' The other operations show elapsed time measured from this value.
+        ' The elapsed time shown at the end is measured from here.
         start_time = Date.Now
         ToolStripProgressBar1.Maximum = numpagine
         ' 255 pages are written in steps of 4096, so the last one starts at 6750208 + 254 × 4096 =
@@ -592,7 +601,7 @@ Set_Upgrade:
                 Dim cod As UInt16 = (i And 255)
                 crc = CRC16(crc, new_buffer(i) Xor cod)
             Next
-            For i = 0 To UBound(new_buffer) - 1
+            For i = 0 To ret_eth.numbytereceived - 1
                 If new_buffer(i) = i Then
                 Else
                     StatusComando.BackColor = Color.Red
@@ -727,9 +736,9 @@ ErroreRicezioneFile:
                 Do While (num_volte)
 
                     ret_eth = FLASH_Write(address, buffer, 4096)
-                    If ret_eth.errore And num_volte > 0 Then
+                    If ret_eth.errore And num_volte > 1 Then
                         num_volte -= 1
-                    ElseIf ret_eth.errore And num_volte = 0 Then
+                    ElseIf ret_eth.errore And num_volte = 1 Then
                         StatusComando.BackColor = Color.Red
                         MsgBox(ret_eth.message)
                         GoTo Set_Upgrade

@@ -1,8 +1,11 @@
 ' Stand-in for the DevUnit42 board, a device that cannot be had here. It serves Comandi_UART's
 ' frames on a pseudo-terminal linked at a /dev path (SerialPort.GetPortNames lists it), keeps its
 ' 8 MiB SPI flash in a file, and prints one line for each command it receives. It ends when its
-' standard input closes, and removes the link.
-' Usage: mono DevUnit42.exe [--usbv2] [--link /dev/ttyUSB0] [--flash FILE]
+' standard input closes, and removes the link. As a faulty board would, it leaves the commands
+' that start with the --silent text unanswered (no USB V2 acknowledgement either), and sends its
+' answer to those that start with the --split text in two pieces, 50 ms apart.
+' Usage: mono DevUnit42.exe [--usbv2] [--link /dev/ttyUSB0] [--flash FILE] [--silent "F_WRITE 1000"]
+'        [--split F_INFO]
 Module Board
     Declare Function posix_openpt Lib "libc" (flags As Integer) As Integer
     Declare Function grantpt Lib "libc" (fd As Integer) As Integer
@@ -24,6 +27,7 @@ Module Board
 
     Dim master, slave As Integer
     Dim usbv2 As Boolean
+    Dim silent, split As String
     Dim flash As FileStream
 
     Sub Main(args As String())
@@ -33,6 +37,8 @@ Module Board
             If args(i) = "--usbv2" Then usbv2 = True
             If args(i) = "--link" Then link = args(i + 1)
             If args(i) = "--flash" Then flashPath = args(i + 1)
+            If args(i) = "--silent" Then silent = args(i + 1)
+            If args(i) = "--split" Then split = args(i + 1)
         Next
         If Not File.Exists(flashPath) Then
             Dim blank(FLASH_SIZE - 1) As Byte
@@ -71,17 +77,19 @@ Module Board
             Return
         End If
         Dim command = words(1)
+        Dim request = header.Substring(header.IndexOf(" ") + 1)
+        Dim answers = silent Is Nothing OrElse Not request.StartsWith(silent)
         Dim headerSize = If(command = "F_READ", 48, If(words(0) = "START_SYNC" And command <> "F_INFO", 128, 64))
         Dim dataSize = If(command = "F_WRITE" Or command = "F_TRASFER", Convert.ToInt32(words(3), 16), 0)
         Dim total = headerSize + dataSize
         ReDim Preserve frame(total - 1)
         Dim got = 48
-        If usbv2 And total = 48 Then Send({ACK})
+        If usbv2 And answers And total = 48 Then Send({ACK})
         Do While got < total
             Dim count = Math.Min(PIECE - got Mod PIECE, total - got)
             ReadExact(frame, got, count)
             got += count
-            If usbv2 And (got Mod PIECE = 0 Or got = total) Then Send({ACK})
+            If usbv2 And answers And (got Mod PIECE = 0 Or got = total) Then Send({ACK})
         Loop
         If usbv2 Then
             ' The host's send loop swallows whatever waits beside its last acknowledgement, so the
@@ -93,6 +101,11 @@ Module Board
                 If waiting > 0 Then seen = True
                 If seen And waiting = 0 Or Not seen And (Now - since).TotalMilliseconds > 20 Then Exit Do
             Loop
+        End If
+
+        If Not answers Then
+            Console.WriteLine(request & " -> no answer")
+            Return
         End If
 
         Dim address = If(words.Length > 2, Convert.ToInt32(words(2), 16), 0)
@@ -129,6 +142,11 @@ Module Board
                 answer = Nothing
         End Select
         Console.WriteLine(header.Substring(header.IndexOf(" ") + 1) & If(answer Is Nothing, "", " -> " & answer))
+        If answer IsNot Nothing AndAlso split IsNot Nothing AndAlso request.StartsWith(split) Then
+            Send(Encoding.ASCII.GetBytes(answer.Substring(0, answer.Length \ 2)))
+            Thread.Sleep(50)
+            answer = answer.Substring(answer.Length \ 2)
+        End If
         If answer IsNot Nothing Then Send(Encoding.ASCII.GetBytes(answer))
     End Sub
 

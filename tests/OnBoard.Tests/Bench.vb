@@ -7,14 +7,15 @@ Friend NotInheritable Class Board
     Private ReadOnly boardProcess As Process
     Private ReadOnly lines As New List(Of String)
 
-    ' Starts the board on /dev/ttyUSB0 (a USB V2 unit when usbv2), its 8 MiB flash filled with fill.
-    Sub New(Optional usbv2 As Boolean = False, Optional fill As Byte = &HFF)
+    ' Starts the board on /dev/ttyUSB0 (a USB V2 unit when usbv2), its 8 MiB flash filled with fill;
+    ' faults are its --silent and --split options.
+    Sub New(Optional usbv2 As Boolean = False, Optional fill As Byte = &HFF, Optional faults As String = "")
         Dim flash(8388607) As Byte
         For i = 0 To flash.Length - 1
             flash(i) = fill
         Next
         File.WriteAllBytes(FlashPath, flash)
-        Dim start As New ProcessStartInfo("mono", "DevUnit42.exe --flash " & FlashPath & If(usbv2, " --usbv2", "")) With {
+        Dim start As New ProcessStartInfo("mono", "DevUnit42.exe --flash " & FlashPath & If(usbv2, " --usbv2", "") & " " & faults) With {
             .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False,
             .RedirectStandardInput = True, .RedirectStandardOutput = True}
         boardProcess = Process.Start(start)
@@ -95,8 +96,9 @@ Friend Module Bench
                 End Try
             End Sub)
         thread.SetApartmentState(Threading.ApartmentState.STA)
+        thread.IsBackground = True
         thread.Start()
-        thread.Join()
+        Assert.True(thread.Join(120000), "the job did not end")
         If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
         Return messages
     End Function

@@ -6,6 +6,7 @@ Public Class ToolTests
     Const MARKER_ADDRESS As Integer = &H1000
     Const IMAGE_ADDRESS As Integer = &H2D0000
     Const SERVICE_ADDRESS As Integer = &H670000
+    Const FIRMWARE_PAGES As Integer = 36 * 16
     Const PAGE As Integer = 4096
 
     Private Shared Function RandomBytes(length As Integer) As Byte()
@@ -53,6 +54,16 @@ Public Class ToolTests
                     Assert.Equal("Login", tool.StatusComando.Text)
                     Assert.Equal(usbv2, Comandi_UART.versione_USBV2)
                     Assert.True(tool.ButtonUpgradeFirmware.Enabled)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub Connetti_AnswerInTwoPieces_StillFindsTheBoard()
+        Using board As New Board(faults:="--split F_INFO")
+            Run(Sub(tool)
+                    Connect(tool)
+                    Assert.Equal("/dev/ttyUSB0", tool.lblporta.Text)
                 End Sub)
         End Using
     End Sub
@@ -114,17 +125,47 @@ Public Class ToolTests
     End Sub
 
     <Fact>
-    Sub UpgradeFirmware_StopsAfter256Pages()
-        Dim firmware = RandomBytes(256 * PAGE + 2 * PAGE)
+    Sub UpgradeFirmware_WritesPast256PagesAndStopsAtTheAreaEnd()
+        Dim firmware = RandomBytes((FIRMWARE_PAGES + 1) * PAGE)
         Using board As New Board()
             Run(Sub(tool)
                     Connect(tool)
                     tool.Label1.Text = NewFile(firmware)
                     tool.ButtonUpgradeFirmware.PerformClick()
                 End Sub)
-            Assert.Equal(firmware.Take(256 * PAGE), board.Flash(FIRMWARE_ADDRESS, 256 * PAGE))
-            Assert.Equal(&HFF, board.Flash(FIRMWARE_ADDRESS + 256 * PAGE, 1)(0))
-            Assert.Equal(257, board.Received().Count(Function(line) line.StartsWith("F_WRITE")))
+            Assert.Equal(firmware.Take(FIRMWARE_PAGES * PAGE), board.Flash(FIRMWARE_ADDRESS, FIRMWARE_PAGES * PAGE))
+            Assert.Equal(FIRMWARE_PAGES + 1, board.Received().Count(Function(line) line.StartsWith("F_WRITE")))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub UpgradeFirmware_UnansweredMarker_ReportsItAndDoesNotReboot()
+        Using board As New Board(faults:="--silent ""F_WRITE 1000""")
+            Dim messages = Run(Sub(tool)
+                                   Connect(tool)
+                                   tool.Label1.Text = NewFile(RandomBytes(100))
+                                   tool.ButtonUpgradeFirmware.PerformClick()
+                               End Sub)
+            Assert.Equal({"Timeout"}, messages)
+            Assert.DoesNotContain("F_REBOOT -> OK", board.Received())
+        End Using
+    End Sub
+
+    ' Upgrade Firmware, Write Image and TEST give a page five tries, then stop with the error.
+    <Theory>
+    <InlineData("ButtonUpgradeFirmware", "F_WRITE 5C0000")>
+    <InlineData("Download_Image", "F_WRITE 2D0000")>
+    <InlineData("Button5", "F_WRITE 2D0000")>
+    Sub WriteJobs_PageUnansweredFiveTimes_StopWithTheError(button As String, page As String)
+        Using board As New Board(faults:="--silent """ & page & """")
+            Dim messages = Run(Sub(tool)
+                                   Connect(tool)
+                                   tool.Label1.Text = NewFile(RandomBytes(100))
+                                   tool.Label2.Text = NewPicture(48, 27)
+                                   Press(tool.Panel1.Controls(button))
+                               End Sub)
+            Assert.Equal({"Timeout"}, messages)
+            Assert.Equal(5, board.Received().Count(Function(line) line.StartsWith("F_WRITE")))
         End Using
     End Sub
 
@@ -189,6 +230,20 @@ Public Class ToolTests
         End Using
     End Sub
 
+    ' The sector the board leaves unanswered ends the erase with an error, in both framings.
+    <Theory, InlineData(False), InlineData(True)>
+    Sub EraseImage_UnansweredSector_StopsThereWithAnError(usbv2 As Boolean)
+        Using board As New Board(usbv2, fill:=0, faults:="--silent ""F_ERASE_64K 2E0000""")
+            Dim messages = Run(Sub(tool)
+                                   Connect(tool)
+                                   tool.Erase_Image.PerformClick()
+                               End Sub)
+            Assert.Single(messages)
+            Assert.True(board.Flash(IMAGE_ADDRESS, 65536).All(Function(b) b = &HFF))
+            Assert.True(board.Flash(IMAGE_ADDRESS + 65536, 5 * 65536).All(Function(b) b = 0))
+        End Using
+    End Sub
+
     <Fact>
     Sub Write_Stores255PatternPagesAndReportsFine()
         Using board As New Board()
@@ -225,7 +280,8 @@ Public Class ToolTests
         End Using
     End Sub
 
-    ' The pattern check wants byte i at index i of the whole 260-byte buffer, past the 48 read.
+    ' The pattern check wants byte i at index i of the 48 bytes read.
+
     <Fact>
     Sub Read_Reads48BytesAtZeroAndReportsThePatternMismatch()
         Using board As New Board()
