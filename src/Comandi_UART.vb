@@ -73,7 +73,7 @@ Module Comandi_UART
         ' in a 128-byte frame.
         If versione_USBV2 = False Then
             Comando_S1 = "START_SYNC " & CMD_Internal
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal
             NumBytesToSend = 64
@@ -99,7 +99,7 @@ Module Comandi_UART
         If versione_USBV2 = False Then
 
             Comando_S1 = "START_SYNC " & CMD_Internal
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal
             NumBytesToSend = 64
@@ -128,7 +128,7 @@ Module Comandi_UART
         CMD_Internal = "F_ERASE_4K"
         If versione_USBV2 = False Then
             Comando_S1 = "START_SYNC " & CMD_Internal & " " & Hex(indirizzo)
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal & " " & Hex(indirizzo)
             NumBytesToSend = 64
@@ -157,7 +157,7 @@ Module Comandi_UART
         CMD_Internal = "F_ERASE_64K"
         If versione_USBV2 = False Then
             Comando_S1 = "START_SYNC " & CMD_Internal & " " & Hex(indirizzo)
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal & " " & Hex(indirizzo)
             NumBytesToSend = 64
@@ -180,11 +180,10 @@ Module Comandi_UART
         'CARICO COMANDO DA INVIARE ALLA SCHEDA
         Dim Comando_S1 As String
         Dim buffer_out(buffer.Length + BUFFERCMD - 1) As Byte
-        Dim buffer_out_index As Integer = 0
         Dim buffer_in(1) As Byte
         Dim CRC As UShort
-        Dim i, UpdateCrcPola As Integer
-        Dim tempbyte, tempbytecrc, creq2, uprolvera As UInt16
+        Dim i As Integer
+        Dim tempbytecrc As UInt16
         Dim CMD_Internal As String
         Dim NumBytesToSend As Integer = BUFFERCMD
         CRC = 0
@@ -195,12 +194,11 @@ Module Comandi_UART
             ' Each data byte is XORed with the low 8 bits of its index before the CRC, so the byte
             ' at index 257 is XORed with 1.
             tempbytecrc = i And &HFF
-            UpdateCrcPola = CRC16(CRC, buffer(i) Xor tempbytecrc)
-            CRC = UpdateCrcPola
+            CRC = CRC16(CRC, buffer(i) Xor tempbytecrc)
         Next
         If versione_USBV2 = False Then
             Comando_S1 = "START_SYNC " & CMD_Internal & " " & Hex(indirizzo) & " " & Hex(dimensione) & " " & Hex(CRC)
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal & " " & Hex(indirizzo) & " " & Hex(dimensione) & " " & Hex(CRC)
             NumBytesToSend = 64
@@ -228,23 +226,21 @@ Module Comandi_UART
         'CARICO COMANDO DA INVIARE ALLA SCHEDA
         Dim Comando_S1 As String
         Dim buffer_out(buffer.Length + BUFFERCMD - 1) As Byte
-        Dim buffer_out_index As Integer = 0
         Dim buffer_in(1) As Byte
         Dim CRC As UShort
-        Dim i, UpdateCrcPola As Integer
-        Dim tempbyte, tempbytecrc, creq2, uprolvera As UInt16
+        Dim i As Integer
+        Dim tempbytecrc As UInt16
         Dim CMD_Internal As String
         Dim NumBytesToSend As Integer = BUFFERCMD
         CRC = 0
         CMD_Internal = "F_TRASFER"
         For i = 0 To dimensione - 1
             tempbytecrc = i And &HFF
-            UpdateCrcPola = CRC16(CRC, buffer(i) Xor tempbytecrc)
-            CRC = UpdateCrcPola
+            CRC = CRC16(CRC, buffer(i) Xor tempbytecrc)
         Next
         If versione_USBV2 = False Then
             Comando_S1 = "START_SYNC " & CMD_Internal & " " & Hex(indirizzo) & " " & Hex(dimensione) & " " & Hex(CRC)
-            NumBytesToSend = 128
+            NumBytesToSend = BUFFERCMD
         Else
             Comando_S1 = "START_SYNC2 " & CMD_Internal & " " & Hex(indirizzo) & " " & Hex(dimensione) & " " & Hex(CRC)
             NumBytesToSend = 64
@@ -304,7 +300,7 @@ Module Comandi_UART
         myPort.ReadTimeout = TIMEOUT_232
         myPort.WriteTimeout = TIMEOUT_232
         ' 4224 bytes fits a 4096-byte data block plus a 128-byte header.
-        myPort.WriteBufferSize = 1024 * 4 + 128
+        myPort.WriteBufferSize = BUFFERTX232 + BUFFERCMD
         myPort.ReadBufferSize = 1024 * 8 + 256
         myPort.DataBits = 8
         myPort.Parity = System.IO.Ports.Parity.Even
@@ -339,17 +335,13 @@ Module Comandi_UART
 
 
     End Sub
-    Public Function receive_uart232(ByRef bytes1() As Byte, timeout As UInteger, Optional dimesione As Integer = -1) As RET_ETHERNET
+    Public Function receive_uart232(ByRef bytes1() As Byte, timeout As UInteger, Optional dimensione As Integer = -1) As RET_ETHERNET
         receive_uart232.errore = True
         Try
-            Dim byteBufferString As String
-
             ' Read in existing data, and see if the data is expected data
 
             start_time = Now()
-            Dim ricezioni As Integer
             Dim OKpos As Integer
-            Dim last_byte_read As Integer
             Dim KOpos As Integer
 
             Do
@@ -368,7 +360,7 @@ Module Comandi_UART
                         System.Diagnostics.Debug.Print("BytesToRead " + Trim(CStr(byte_in_buffer)))
                     End If
                     byte_in_buffer_last = byte_in_buffer
-                Loop Until byte_in_buffer > 0 And dimesione = -1 Or byte_in_buffer >= dimesione And dimesione > 0
+                Loop Until byte_in_buffer > 0 And dimensione = -1 Or byte_in_buffer >= dimensione And dimensione > 0
 
                 If byte_in_buffer > 0 Then
                     ' Each read goes after the bytes already received, so a reply that comes in
@@ -379,7 +371,6 @@ Module Comandi_UART
                 receive_uart232.numbytereceived += byte_in_buffer
 
                 OKpos = InStr(System.Text.ASCIIEncoding.ASCII.GetString(bytes1), "OK")
-                byteBufferString = System.Text.ASCIIEncoding.ASCII.GetString(bytes1)
                 KOpos = InStr(System.Text.ASCIIEncoding.ASCII.GetString(bytes1), "KO")
 
                 stop_time = Now()
@@ -414,7 +405,6 @@ Module Comandi_UART
     Public Function send_uart232(ByRef bytes1() As Byte, size As UInt16) As RET_ETHERNET
         Dim u As Integer = 0
         Dim k As Integer = 0
-        Const BUFFERS As UInteger = 1024
 
         Dim buf(1096) As Byte
         Dim BytesToRead As Integer = 0
