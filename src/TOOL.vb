@@ -172,7 +172,8 @@ Public Class TOOL
             For i = 0 To num_sector - 1
 
                 ' DoEvents lets a Disconnect click run in the middle of the transfer. That click
-                ' sets disconnettiServizio, which each step checks before jumping to Set_Upgrade.
+                ' sets disconnettiServizio, which each step checks before jumping to
+                ' Fine_Trasferimento.
                 Application.DoEvents()
                 ToolStripProgressBar1.Value = i
                 ' Elapsed time is measured from start_time, which open_uart232 sets.
@@ -184,10 +185,10 @@ Public Class TOOL
                 If ret_eth.errore Then
                     StatusComando.BackColor = Color.Red
                     MsgBox(ret_eth.message)
-                    GoTo Set_Upgrade
+                    GoTo Fine_Trasferimento
                 Else
                     If disconnettiServizio Then
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     End If
                 End If
             Next
@@ -202,7 +203,7 @@ Public Class TOOL
                 ToolStripStatusLabel4.Text = Format(Date.Now.Subtract(start_time).ToString, "Long Time")
                 Dim num_percento As Integer = (i * 100) / (buffer_file.Length)
                 ToolStripStatusLabel2.Text = Trim(4096 * conta_pagine) & "/" & Trim(num_percento) & "% E" & Trim(5 - num_volte)
-                Dim addres As Integer = FIRMWARE_ADRESS_START + (conta_pagine * 4096)
+                Dim address As Integer = FIRMWARE_ADRESS_START + (conta_pagine * 4096)
                 ' Clearing first zero-fills the tail of a short last page, since FLASH_Write is
                 ' always given 4096 bytes.
                 System.Array.Clear(buffer, 0, buffer.Length)
@@ -218,18 +219,18 @@ Public Class TOOL
                 num_volte = 5
                 Do While (num_volte)
 
-                    ret_eth = FLASH_Write(addres, buffer, 4096)
+                    ret_eth = FLASH_Write(address, buffer, 4096)
                     If ret_eth.errore And num_volte > 1 Then
                         num_volte -= 1
                     ElseIf ret_eth.errore And num_volte = 1 Then
                         StatusComando.BackColor = Color.Red
                         MsgBox(ret_eth.message)
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     ElseIf (ret_eth.errore = False) Then
                         Exit Do
                     End If
                     If disconnettiServizio Then
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     End If
 
                 Loop
@@ -242,8 +243,8 @@ Public Class TOOL
 
             Next
 
-            ' This step is reached only when neither loop jumped to Set_Upgrade. The 4K sector at
-            ' 0 + 4096 = 4096 is erased before the marker is written into it.
+            ' This step is reached only when neither loop jumped to Fine_Trasferimento. The 4K
+            ' sector at 0 + 4096 = 4096 is erased before the marker is written into it.
             StatusComando.Text = "Set Upgrade"
             StatusComando.BackColor = Color.Yellow
             ' SET UPGRADE
@@ -253,7 +254,7 @@ Public Class TOOL
                 MsgBox(ret_eth.message)
             Else
                 If disconnettiServizio Then
-                    GoTo Set_Upgrade
+                    GoTo Fine_Trasferimento
                 End If
                 ' The marker takes bytes 0 to 3 of a page that is otherwise zero, and the whole
                 ' 4096-byte page is sent.
@@ -266,7 +267,7 @@ Public Class TOOL
                 If ret_eth.errore Then
                     StatusComando.BackColor = Color.Red
                     MsgBox(ret_eth.message)
-                    GoTo Set_Upgrade
+                    GoTo Fine_Trasferimento
                 End If
                 StatusComando.Text = "Reboot"
                 StatusComando.BackColor = Color.Green
@@ -278,7 +279,7 @@ Public Class TOOL
             End If
 ' Every exit of the upgrade lands here, so the port is closed and the bar filled whether the run
 ' ended, failed or was disconnected.
-Set_Upgrade:
+Fine_Trasferimento:
 
             Application.DoEvents()
             ToolStripProgressBar1.Value = ToolStripProgressBar1.Maximum
@@ -294,7 +295,7 @@ Set_Upgrade:
     End Sub
 
 
-    Private Sub Button8_Click(sender As Object, e As EventArgs) Handles Load_image.Click
+    Private Sub Load_image_Click(sender As Object, e As EventArgs) Handles Load_image.Click
         Dim dialog As New OpenFileDialog ' Dichiara una nuova istanza
         dialog.Filter = "File Upgrade (*.jpg)|*.jpg"      ' Scelgo solo le immagini
         If dialog.ShowDialog() = DialogResult.OK Then
@@ -308,7 +309,7 @@ Set_Upgrade:
         End If
     End Sub
 
-    Private Sub Button7_Click(sender As Object, e As EventArgs) Handles Download_Image.Click
+    Private Sub Download_Image_Click(sender As Object, e As EventArgs) Handles Download_Image.Click
         Dim i As Integer, conta_pagine As Integer
         Dim ret_eth As RET_ETHERNET
         Dim left_file As Integer = 0, num_blocchi As Integer = 0
@@ -371,11 +372,11 @@ Set_Upgrade:
                     If ret_eth.errore Then
                         StatusComando.BackColor = Color.Red
                         MsgBox(ret_eth.message)
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
 
                     Else
                         If disconnettiServizio Then
-                            GoTo Set_Upgrade
+                            GoTo Fine_Trasferimento
                         End If
                     End If
                 Next
@@ -411,13 +412,13 @@ Set_Upgrade:
                             StatusComando.BackColor = Color.Red
 
                             MsgBox(ret_eth.message)
-                            GoTo Set_Upgrade
+                            GoTo Fine_Trasferimento
                         ElseIf (ret_eth.errore = False) Then
                             Exit Do
                         End If
                         If disconnettiServizio Then
 
-                            GoTo Set_Upgrade
+                            GoTo Fine_Trasferimento
                         End If
 
                     Loop
@@ -434,7 +435,7 @@ Set_Upgrade:
                 End If
 ' Errors and disconnects jump here too, so test.jpg is removed and the port closed on every such
 ' path.
-Set_Upgrade:
+Fine_Trasferimento:
                 If My.Computer.FileSystem.FileExists(file) Then
                     Kill(file)
                 End If
@@ -502,7 +503,7 @@ Set_Upgrade:
         elapsed_time = stop_time.Subtract(start_time)
         mouse_clessidra(False)
     End Sub
-    Private Sub Upgrade_Click(sender As Object, e As EventArgs) Handles Invia.Click
+    Private Sub Invia_Click(sender As Object, e As EventArgs) Handles Invia.Click
         open_uart232((lblporta.Text))
         FLASH_Erase_4K(6750208)
 
@@ -704,11 +705,11 @@ ErroreRicezioneFile:
                 If ret_eth.errore Then
                     StatusComando.BackColor = Color.Red
                     MsgBox(ret_eth.message)
-                    GoTo Set_Upgrade
+                    GoTo Fine_Trasferimento
 
                 Else
                     If disconnettiServizio Then
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     End If
                 End If
             Next
@@ -741,12 +742,12 @@ ErroreRicezioneFile:
                     ElseIf ret_eth.errore And num_volte = 1 Then
                         StatusComando.BackColor = Color.Red
                         MsgBox(ret_eth.message)
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     ElseIf (ret_eth.errore = False) Then
                         Exit Do
                     End If
                     If disconnettiServizio Then
-                        GoTo Set_Upgrade
+                        GoTo Fine_Trasferimento
                     End If
                 Loop
                 conta_pagine = conta_pagine + 1
@@ -756,7 +757,7 @@ ErroreRicezioneFile:
 
             Next
 
-Set_Upgrade:
+Fine_Trasferimento:
 
             Application.DoEvents()
             ToolStripProgressBar1.Value = ToolStripProgressBar1.Maximum
