@@ -150,11 +150,11 @@ Public Class TOOL
         Dim exist As Boolean = My.Computer.FileSystem.FileExists(Label1.Text)
         If exist Then
 
-            Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((Me.Label1.Text))
+            Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes(Me.Label1.Text)
             left_file = buffer_file.Length
             ' The write loop below walks left_file \ 4096 + 1 pages, at most the 576 of
             ' FIRMWARE_SIZE; num_blocchi is the index of the last.
-            num_blocchi = Math.Min(left_file \ 4096, FIRMWARE_SIZE \ FLASH_STEP_SETTORE4K - 1)
+            num_blocchi = Math.Min(left_file \ FLASH_STEP_SETTORE4K, FIRMWARE_SIZE \ FLASH_STEP_SETTORE4K - 1)
             ' -------------------------------------------------------
             ' num_sector = 36 sector64
             ' -------------------------------------------------------
@@ -162,7 +162,7 @@ Public Class TOOL
             ' A 1,000,000-byte file gives 1,000,000 \ 4096 = 244, so the maximum is 36 + 244 = 280,
             ' reached by the last of its 245 pages.
             ToolStripProgressBar1.Maximum = num_sector + num_blocchi
-            open_uart232((lblporta.Text))
+            open_uart232(lblporta.Text)
             mouse_clessidra(True)
             ' ERASE_FLASH
             StatusComando.Text = "Erase Flash"
@@ -203,7 +203,7 @@ Public Class TOOL
                 ToolStripStatusLabel4.Text = Format(Date.Now.Subtract(start_time).ToString, "Long Time")
                 Dim num_percento As Integer = (i * 100) / (buffer_file.Length)
                 ToolStripStatusLabel2.Text = Trim(4096 * conta_pagine) & "/" & Trim(num_percento) & "% E" & Trim(5 - num_volte)
-                Dim address As Integer = FIRMWARE_ADRESS_START + (conta_pagine * 4096)
+                Dim address As Integer = FIRMWARE_ADRESS_START + (conta_pagine * FLASH_STEP_SETTORE4K)
                 ' Clearing first zero-fills the tail of a short last page, since FLASH_Write is
                 ' always given 4096 bytes.
                 System.Array.Clear(buffer, 0, buffer.Length)
@@ -330,7 +330,7 @@ Fine_Trasferimento:
             ' not exist!!" message.
             If exist And (myImage.Width <= 480) And (myImage.Height <= 272) Then
                 myImage.Dispose()
-                Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((file))
+                Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes(file)
                 ' The payload is the JPEG preceded by its length as 4 bytes, least significant
                 ' first. For example, 10,000 bytes (0x2710) gives 10 27 00 00 followed by the
                 ' data, 10,004 bytes in all.
@@ -349,11 +349,11 @@ Fine_Trasferimento:
                 ' non devono esserci problemi
 
                 num_blocchi = (left_file / 4096)
-                num_sector = 6
+                num_sector = IMMAGINI_LOGO_NUMSECTOR64
                 ' num_blocchi is rounded from a floating division: 10,004 / 4096 = 2.44 → 2. The
                 ' write loop below sends 3 pages for that size, at offsets 0, 4096 and 8192.
                 ToolStripProgressBar1.Maximum = num_sector + num_blocchi
-                open_uart232((lblporta.Text))
+                open_uart232(lblporta.Text)
                 mouse_clessidra(True)
                 ' ERASE_FLASH
                 StatusComando.Text = "Erase Flash"
@@ -391,15 +391,12 @@ Fine_Trasferimento:
                     ToolStripStatusLabel4.Text = Format(Date.Now.Subtract(start_time).ToString, "Long Time")
                     Dim num_percento As Integer = (i * 100) / (buffer_file_length.Length)
                     ToolStripStatusLabel2.Text = Trim(4096 * conta_pagine) & "/" & Trim(num_percento) & "% E" & Trim(5 - num_volte)
-                    Dim address As Integer = IMMAGINI_LOGO_ADRESS_START + (conta_pagine * 4096)
+                    Dim address As Integer = IMMAGINI_LOGO_ADRESS_START + (conta_pagine * FLASH_STEP_SETTORE4K)
                     ' pulisco alla prima
                     System.Array.Clear(buffer, 0, buffer.Length)
                     If (buffer_file_length.Length - i) < 4096 Then  ' siamo alla seconda iterazione
                         System.Array.Copy(buffer_file_length, i, buffer, 0, buffer_file_length.Length - i)
                     Else
-                        System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
-                        System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
-                        System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
                         System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
                     End If
                     num_volte = 5
@@ -464,10 +461,10 @@ Fine_Trasferimento:
         left_file = IMMAGINI_LOGO_SIZE
 
         num_blocchi = (left_file / 4096)
-        num_sector = 6
+        num_sector = IMMAGINI_LOGO_NUMSECTOR64
         ToolStripProgressBar1.Maximum = num_sector
 
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
         mouse_clessidra(True)
         ' ERASE_FLASH
         StatusComando.Text = "Erase Flash"
@@ -504,7 +501,7 @@ Fine_Trasferimento:
         mouse_clessidra(False)
     End Sub
     Private Sub Invia_Click(sender As Object, e As EventArgs) Handles Invia.Click
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
         FLASH_Erase_4K(6750208)
 
         close_uart232()
@@ -513,7 +510,7 @@ Fine_Trasferimento:
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Dim i As Integer
         Dim address As Integer
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
         Dim ret_eth As Comandi_UART.RET_ETHERNET
         ToolStripProgressBar1.Maximum = 25
         ' Errors are shown but the loop goes on; only a disconnect stops it. In all, 25 × 65,536 =
@@ -545,7 +542,7 @@ Fine_Trasferimento:
         For i = 0 To 4095
             buffer(i) = i Mod 256
         Next
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
         ' The elapsed time shown at the end is measured from here.
         start_time = Date.Now
         ToolStripProgressBar1.Maximum = numpagine
@@ -553,7 +550,7 @@ Fine_Trasferimento:
         ' 7,790,592.
         For i = 0 To numpagine - 1
             ToolStripProgressBar1.Value = i
-            Dim address As Integer = 6750208 + (i * 4096)
+            Dim address As Integer = 6750208 + (i * FLASH_STEP_SETTORE4K)
             ret_eth = FLASH_Write(address, buffer, 4096)
             If ret_eth.errore Then
                 MsgBox(ret_eth.message)
@@ -571,7 +568,7 @@ Fine_Trasferimento:
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Dim ret_eth As RET_ETHERNET
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
 
         ret_eth = CPU_reboot()
         close_uart232()
@@ -579,7 +576,7 @@ Fine_Trasferimento:
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim ret_eth As RET_ETHERNET
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
 
         ret_eth = CPU_info()
         MsgBox(ret_eth.message)
@@ -593,7 +590,7 @@ Fine_Trasferimento:
         Dim ret_eth As RET_ETHERNET
         k = 0
         i = 0
-        open_uart232((lblporta.Text))
+        open_uart232(lblporta.Text)
         Dim new_buffer(259) As Byte
         ' 48 bytes are read from address 0 into a 260-byte buffer.
         ret_eth = FLASH_read(CONFIGURAZIONE_ADRESS_START, new_buffer, 48)
@@ -670,7 +667,7 @@ ErroreRicezioneFile:
         Dim exist As Boolean = My.Computer.FileSystem.FileExists(Label1.Text)
         If exist Then
 
-            Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes((Me.Label1.Text))
+            Dim buffer_file As Byte() = My.Computer.FileSystem.ReadAllBytes(Me.Label1.Text)
             Dim buffer_file_length As Byte() = New Byte(buffer_file.Length + 4 - 1) {}
             Dim myUInt32 As UInt32 = buffer_file.Length
             buffer_file_length(0) = (myUInt32 And &HFF)
@@ -686,9 +683,9 @@ ErroreRicezioneFile:
             ' non devono esserci problemi
 
             num_blocchi = (left_file / 4096)
-            num_sector = 6
+            num_sector = IMMAGINI_LOGO_NUMSECTOR64
             ToolStripProgressBar1.Maximum = num_sector + num_blocchi
-            open_uart232((lblporta.Text))
+            open_uart232(lblporta.Text)
             mouse_clessidra(True)
             ' ERASE_FLASH
             StatusComando.Text = "Erase Flash"
@@ -724,13 +721,10 @@ ErroreRicezioneFile:
                 ToolStripStatusLabel4.Text = Format(Date.Now.Subtract(start_time).ToString, "Long Time")
                 Dim num_percento As Integer = (i * 100) / (buffer_file_length.Length)
                 ToolStripStatusLabel2.Text = Trim(4096 * conta_pagine) & "/" & Trim(num_percento) & "% E" & Trim(5 - num_volte)
-                Dim address As Integer = IMMAGINI_LOGO_ADRESS_START + (conta_pagine * 4096)
+                Dim address As Integer = IMMAGINI_LOGO_ADRESS_START + (conta_pagine * FLASH_STEP_SETTORE4K)
                 If (buffer_file_length.Length - i) < 4096 Then  ' siamo alla seconda iterazione
                     System.Array.Copy(buffer_file_length, i, buffer, 0, buffer_file_length.Length - i)
                 Else
-                    System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
-                    System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
-                    System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
                     System.Array.Copy(buffer_file_length, i, buffer, 0, 4096)
                 End If
                 num_volte = 5
